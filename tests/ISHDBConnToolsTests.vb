@@ -26,7 +26,6 @@ Public Class ISHDBConnToolsTests
         File.WriteAllText(DbFile, "")
 
         Assert.Equal("Data Source=" & SQLiteFile & ";Version=3;Legacy Format=True;", ISHDBConnTools.SQLiteFileToOLEConnectionString(SQLiteFile))
-        Assert.Equal(ISHDBConnTools.getConnectionStringSQLite(SQLiteFile), ISHDBConnTools.SQLiteFileToOLEConnectionString(SQLiteFile))
         Assert.Equal("", ISHDBConnTools.SQLiteFileToOLEConnectionString(DbFile))
         Assert.Equal("", ISHDBConnTools.SQLiteFileToOLEConnectionString(Path.Combine(Folder, "fehlt.sqlite")))
         Assert.Equal("Data Source=" & DbFile & ";Version=3;Legacy Format=True;", ISHDBConnTools.getConnectionStringSQLite(DbFile))

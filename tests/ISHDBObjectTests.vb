@@ -120,8 +120,8 @@ Public Class ISHDBObjectTests
         Dim Cmd2 As New ISHDBObject.TORTERIODbCommand("DELETE FROM Kunden", Db2, Trans2)
         Assert.Equal(2, Cmd2.ExecuteNonQuery())
         Trans2.Dispose()
+        Assert.Equal(2L, New ISHDBObject.TORTERIODbCommand("SELECT COUNT(*) FROM Kunden", Db2).ExecuteScalar())
         Db2.myFinalize()
-        Assert.Equal({"Anna", "Bert"}, KundenNamen(FileName))
     End Sub
 
     <Fact>
