@@ -52,6 +52,10 @@ Public Class SqlCeEngine
     Public Sub CreateDatabase()
         SQLiteConnection.CreateFile(pConnection.pDataSource)
     End Sub
+
+    Public Sub Dispose()
+        pConnection.Dispose()
+    End Sub
 End Class
 
 Public Class SqlCeCommand
